@@ -220,8 +220,9 @@ Public Class clsMUGSFSG
             m_sLastError = "SDK not initialized."
             Exit Function
         End If
-        ' Only clears the flag. A timer already started by a finger-on event still fires.
+        ' Also stops a capture that a finger-on event has already started.
         m_bLive = False
+        TimerCapture.Enabled = False
         LiveModeOff = 0
     PROC_EXIT:
         Exit Function

@@ -65,6 +65,7 @@ Public Class clsMUGSFSGTests
     Public Sub InitializeReadsTheScannerIdentity(ByVal sModel As String)
         Environment.SetEnvironmentVariable("SGFPM_DEVICE", sModel)
         Assert.Equal(0, m_oScanner.Initialize())
+        Assert.Equal("clsMUGSFSG", m_oScanner.Name)
         Assert.Equal("SecuGen", m_oScanner.GetScannerMake())
         Assert.Equal(sModel, m_oScanner.GetScannerModel())
         Assert.Equal("SG" & sModel & "0001", m_oScanner.GetScannerSerialNumber())
@@ -160,6 +161,18 @@ Public Class clsMUGSFSGTests
         FingerOn()
         Assert.False(PumpForPrint(500))
         FingerOff()
+        Assert.False(PumpForPrint(1500))
+        Assert.False(File.Exists("tmpMUGSFSG.BMP"))
+    End Sub
+
+    <Fact>
+    Public Sub LiveModeOffStopsAStartedCapture()
+        m_oScanner.SetAutoCaptureWait(1500)
+        m_oScanner.Initialize()
+        m_oScanner.LiveModeOn()
+        FingerOn()
+        Assert.False(PumpForPrint(500))
+        Assert.Equal(0, m_oScanner.LiveModeOff())
         Assert.False(PumpForPrint(1500))
         Assert.False(File.Exists("tmpMUGSFSG.BMP"))
     End Sub
