@@ -1,5 +1,3 @@
-Imports System.IO
-
 ' Stand-in for the SecuGen FDx SDK Pro and the single finger scanner it drives, with only the
 ' members that clsMUGSFSG calls. SGFPM_DEVICE names the attached model (FDP02, FDU02, FDU03 or
 ' FDU04); unset, no scanner is attached. SGFPM_FINGER is the path of an image file, and the finger
