@@ -129,6 +129,7 @@ Public Class clsMUGSFSG
         iRC = m_oFPM.GetDeviceInfo(m_oDeviceInfoParam)
         If iRC <> SecuGen.FDxSDKPro.Windows.SGFPMError.ERROR_NONE Then
             m_sLastError = "GetDeviceInfo() Error : " & Convert.ToString(iRC)
+            m_oFPM.CloseDevice()
             Exit Function
         End If
 
@@ -177,6 +178,8 @@ Public Class clsMUGSFSG
             Uninitialize = 0
             Exit Function
         End If
+        ' A capture still waiting on its timer would run against the closed device.
+        TimerCapture.Enabled = False
         ' This blocks the caller for 100 ms.
         m_oFPM.SetLedOn(True)
         System.Threading.Thread.Sleep(100)
@@ -260,10 +263,10 @@ Public Class clsMUGSFSG
             Exit Function
         End If
 
-        ' File.Move throws if the target exists, so the old file is deleted first. If no capture
-        ' has happened since the last save, the move fails.
-        If File.Exists(sFullFileName) Then File.Delete(sFullFileName)
-        File.Move(m_sTempFileName, sFullFileName)
+        ' The capture is copied over the target and then removed. If no capture has happened since
+        ' the last save, the copy fails and the target is left as it was.
+        File.Copy(m_sTempFileName, sFullFileName, True)
+        File.Delete(m_sTempFileName)
 
         SavePrintToFile = 0
     PROC_EXIT:
@@ -371,6 +374,7 @@ PROC_ERR:
             Next
         Next
         oImage.Save(m_sTempFileName, ImageFormat.Bmp)
+        oImage.Dispose()
 
         ' These three flags together end this capture. The finger must lift before another
         ' capture, the host polls EventPrintSuccess, and live mode must be re-armed.

@@ -132,6 +132,7 @@ Public Class clsMUGSFSGTests
 
         Assert.Equal(1, m_oScanner.SavePrintToFile(sPrint))
         Assert.StartsWith("Error (clsMUGSFSG.SavePrintToFile)", m_oScanner.LastError())
+        Assert.True(File.Exists(sPrint))
     End Sub
 
     <Fact>
