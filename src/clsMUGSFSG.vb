@@ -305,7 +305,7 @@ Public Class clsMUGSFSG
                 m_bLiftFinger = False
                 ' Errors are ignored here so the message still reaches MyBase.WndProc.
                 On Error Resume Next
-                TimerCapture.Enabled() = False
+                TimerCapture.Enabled = False
                 m_oFPM.SetLedOn(False)
                 On Error GoTo PROC_ERR
             End If
